@@ -1,0 +1,232 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class Dia_MSG検索
+    Inherits System.Windows.Forms.Form
+
+    'フォームがコンポーネントの一覧をクリーンアップするために dispose をオーバーライドします。
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Windows フォーム デザイナで必要です。
+    Private components As System.ComponentModel.IContainer
+
+    'メモ: 以下のプロシージャは Windows フォーム デザイナで必要です。
+    'Windows フォーム デザイナを使用して変更できます。  
+    'コード エディタを使って変更しないでください。
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Dia_MSG検索))
+        Dim DataGridViewCellStyle1 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle
+        Dim DataGridViewCellStyle2 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle
+        Dim DataGridViewCellStyle3 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle
+        Dim DataGridViewCellStyle4 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle
+        Dim DataGridViewCellStyle5 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle
+        Me.lbl_登録件数 = New System.Windows.Forms.Label
+        Me.btn_閉じる = New System.Windows.Forms.Button
+        Me.Panel1 = New System.Windows.Forms.Panel
+        Me.btn_選択 = New System.Windows.Forms.Button
+        Me.lbl_Message = New System.Windows.Forms.Label
+        Me.dgv_一覧 = New System.Windows.Forms.DataGridView
+        Me.txt_MSG区分 = New System.Windows.Forms.TextBox
+        Me.Label2 = New System.Windows.Forms.Label
+        Me.コード = New System.Windows.Forms.DataGridViewTextBoxColumn
+        Me.MSG = New System.Windows.Forms.DataGridViewTextBoxColumn
+        Me.有効 = New System.Windows.Forms.DataGridViewTextBoxColumn
+        Me.Panel1.SuspendLayout()
+        CType(Me.dgv_一覧, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.SuspendLayout()
+        '
+        'lbl_登録件数
+        '
+        Me.lbl_登録件数.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(224, Byte), Integer), CType(CType(192, Byte), Integer))
+        Me.lbl_登録件数.FlatStyle = System.Windows.Forms.FlatStyle.Popup
+        Me.lbl_登録件数.Font = New System.Drawing.Font("MS UI Gothic", 10.0!)
+        Me.lbl_登録件数.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.lbl_登録件数.Location = New System.Drawing.Point(8, 8)
+        Me.lbl_登録件数.Name = "lbl_登録件数"
+        Me.lbl_登録件数.Size = New System.Drawing.Size(178, 32)
+        Me.lbl_登録件数.TabIndex = 34
+        Me.lbl_登録件数.Text = "登録件数　XX0　件"
+        Me.lbl_登録件数.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        '
+        'btn_閉じる
+        '
+        Me.btn_閉じる.Image = CType(resources.GetObject("btn_閉じる.Image"), System.Drawing.Image)
+        Me.btn_閉じる.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.btn_閉じる.Location = New System.Drawing.Point(3, 440)
+        Me.btn_閉じる.Name = "btn_閉じる"
+        Me.btn_閉じる.Size = New System.Drawing.Size(190, 50)
+        Me.btn_閉じる.TabIndex = 1
+        Me.btn_閉じる.UseVisualStyleBackColor = True
+        '
+        'Panel1
+        '
+        Me.Panel1.BackgroundImage = CType(resources.GetObject("Panel1.BackgroundImage"), System.Drawing.Image)
+        Me.Panel1.Controls.Add(Me.lbl_登録件数)
+        Me.Panel1.Controls.Add(Me.btn_閉じる)
+        Me.Panel1.Controls.Add(Me.btn_選択)
+        Me.Panel1.Dock = System.Windows.Forms.DockStyle.Right
+        Me.Panel1.Location = New System.Drawing.Point(981, 0)
+        Me.Panel1.Name = "Panel1"
+        Me.Panel1.Size = New System.Drawing.Size(195, 506)
+        Me.Panel1.TabIndex = 3
+        '
+        'btn_選択
+        '
+        Me.btn_選択.Image = CType(resources.GetObject("btn_選択.Image"), System.Drawing.Image)
+        Me.btn_選択.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.btn_選択.Location = New System.Drawing.Point(3, 56)
+        Me.btn_選択.Name = "btn_選択"
+        Me.btn_選択.Size = New System.Drawing.Size(190, 50)
+        Me.btn_選択.TabIndex = 0
+        Me.btn_選択.UseVisualStyleBackColor = True
+        '
+        'lbl_Message
+        '
+        Me.lbl_Message.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer))
+        Me.lbl_Message.Font = New System.Drawing.Font("MS UI Gothic", 10.0!)
+        Me.lbl_Message.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.lbl_Message.Location = New System.Drawing.Point(8, 8)
+        Me.lbl_Message.Name = "lbl_Message"
+        Me.lbl_Message.Size = New System.Drawing.Size(967, 32)
+        Me.lbl_Message.TabIndex = 36
+        Me.lbl_Message.Text = "メッセージを表示"
+        Me.lbl_Message.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        '
+        'dgv_一覧
+        '
+        Me.dgv_一覧.AllowUserToAddRows = False
+        Me.dgv_一覧.AllowUserToDeleteRows = False
+        Me.dgv_一覧.AllowUserToResizeColumns = False
+        Me.dgv_一覧.AllowUserToResizeRows = False
+        Me.dgv_一覧.ClipboardCopyMode = System.Windows.Forms.DataGridViewClipboardCopyMode.Disable
+        Me.dgv_一覧.ColumnHeadersBorderStyle = System.Windows.Forms.DataGridViewHeaderBorderStyle.[Single]
+        DataGridViewCellStyle1.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        DataGridViewCellStyle1.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(128, Byte), Integer))
+        DataGridViewCellStyle1.Font = New System.Drawing.Font("MS UI Gothic", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(128, Byte))
+        DataGridViewCellStyle1.ForeColor = System.Drawing.SystemColors.WindowText
+        DataGridViewCellStyle1.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle1.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        DataGridViewCellStyle1.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
+        Me.dgv_一覧.ColumnHeadersDefaultCellStyle = DataGridViewCellStyle1
+        Me.dgv_一覧.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.DisableResizing
+        Me.dgv_一覧.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.コード, Me.MSG, Me.有効})
+        DataGridViewCellStyle2.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        DataGridViewCellStyle2.BackColor = System.Drawing.SystemColors.Window
+        DataGridViewCellStyle2.Font = New System.Drawing.Font("MS UI Gothic", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(128, Byte))
+        DataGridViewCellStyle2.ForeColor = System.Drawing.SystemColors.ControlText
+        DataGridViewCellStyle2.SelectionBackColor = System.Drawing.SystemColors.Highlight
+        DataGridViewCellStyle2.SelectionForeColor = System.Drawing.SystemColors.HighlightText
+        DataGridViewCellStyle2.WrapMode = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.dgv_一覧.DefaultCellStyle = DataGridViewCellStyle2
+        Me.dgv_一覧.EnableHeadersVisualStyles = False
+        Me.dgv_一覧.Location = New System.Drawing.Point(8, 80)
+        Me.dgv_一覧.MultiSelect = False
+        Me.dgv_一覧.Name = "dgv_一覧"
+        Me.dgv_一覧.ReadOnly = True
+        Me.dgv_一覧.RowHeadersVisible = False
+        Me.dgv_一覧.RowTemplate.Height = 21
+        Me.dgv_一覧.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.dgv_一覧.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
+        Me.dgv_一覧.Size = New System.Drawing.Size(967, 413)
+        Me.dgv_一覧.TabIndex = 0
+        '
+        'txt_MSG区分
+        '
+        Me.txt_MSG区分.BackColor = System.Drawing.Color.Bisque
+        Me.txt_MSG区分.Font = New System.Drawing.Font("MS UI Gothic", 10.0!)
+        Me.txt_MSG区分.ImeMode = System.Windows.Forms.ImeMode.Hiragana
+        Me.txt_MSG区分.Location = New System.Drawing.Point(160, 48)
+        Me.txt_MSG区分.MaxLength = 20
+        Me.txt_MSG区分.Name = "txt_MSG区分"
+        Me.txt_MSG区分.ReadOnly = True
+        Me.txt_MSG区分.Size = New System.Drawing.Size(255, 21)
+        Me.txt_MSG区分.TabIndex = 1
+        Me.txt_MSG区分.Text = "あいうえおかきくけこさしすせそたちつてと"
+        '
+        'Label2
+        '
+        Me.Label2.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(128, Byte), Integer))
+        Me.Label2.Font = New System.Drawing.Font("MS UI Gothic", 10.0!)
+        Me.Label2.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.Label2.Location = New System.Drawing.Point(8, 48)
+        Me.Label2.Name = "Label2"
+        Me.Label2.Size = New System.Drawing.Size(150, 21)
+        Me.Label2.TabIndex = 38
+        Me.Label2.Text = "メッセージ区分"
+        Me.Label2.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        '
+        'コード
+        '
+        Me.コード.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.None
+        DataGridViewCellStyle3.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleRight
+        Me.コード.DefaultCellStyle = DataGridViewCellStyle3
+        Me.コード.HeaderText = "コード"
+        Me.コード.Name = "コード"
+        Me.コード.ReadOnly = True
+        Me.コード.Resizable = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.コード.Width = 70
+        '
+        'MSG
+        '
+        Me.MSG.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.None
+        DataGridViewCellStyle4.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleLeft
+        Me.MSG.DefaultCellStyle = DataGridViewCellStyle4
+        Me.MSG.HeaderText = "メッセージ"
+        Me.MSG.Name = "MSG"
+        Me.MSG.ReadOnly = True
+        Me.MSG.Resizable = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.MSG.Width = 820
+        '
+        '有効
+        '
+        Me.有効.AutoSizeMode = System.Windows.Forms.DataGridViewAutoSizeColumnMode.None
+        DataGridViewCellStyle5.Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleCenter
+        Me.有効.DefaultCellStyle = DataGridViewCellStyle5
+        Me.有効.HeaderText = "有効"
+        Me.有効.Name = "有効"
+        Me.有効.ReadOnly = True
+        Me.有効.Resizable = System.Windows.Forms.DataGridViewTriState.[False]
+        Me.有効.Width = 60
+        '
+        'Dia_MSG検索
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(1176, 506)
+        Me.ControlBox = False
+        Me.Controls.Add(Me.txt_MSG区分)
+        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.Panel1)
+        Me.Controls.Add(Me.lbl_Message)
+        Me.Controls.Add(Me.dgv_一覧)
+        Me.KeyPreview = True
+        Me.Name = "Dia_MSG検索"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "メッセージマスタ検索"
+        Me.Panel1.ResumeLayout(False)
+        CType(Me.dgv_一覧, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents lbl_登録件数 As System.Windows.Forms.Label
+    Friend WithEvents btn_閉じる As System.Windows.Forms.Button
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents btn_選択 As System.Windows.Forms.Button
+    Friend WithEvents lbl_Message As System.Windows.Forms.Label
+    Friend WithEvents dgv_一覧 As System.Windows.Forms.DataGridView
+    Friend WithEvents txt_MSG区分 As System.Windows.Forms.TextBox
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents コード As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents MSG As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents 有効 As System.Windows.Forms.DataGridViewTextBoxColumn
+End Class
