@@ -69,8 +69,6 @@ Class cls_PelnotraCommonFunction
         path1.CloseFigure()
         rgn = New Region(path1)
         lbl.Region = rgn
-
-        rgn.Dispose()
     End Sub
     '----------------------------------------------------
     '説明: 文字列をdoubleに変換します。
