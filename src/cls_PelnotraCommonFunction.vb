@@ -520,8 +520,8 @@ L_Exit:
                     dbl消費税 = dbl金額 * dbl税率
                 Case 税込区分.内消費税
                     ' Tax already inside the amount. For example, 1100 at rate 0.10 is 1100 × 0.10
-                    ' / 1.10 = 100.
-                    dbl消費税 = dbl金額 * dbl税率 / (1 + dbl税率)
+                    ' / 1.10 = 100. In Double it came out 99.99999999999999, so Decimal does the sum.
+                    dbl消費税 = CDec(dbl金額) * CDec(dbl税率) / (1 + CDec(dbl税率))
             End Select
         End If
 
