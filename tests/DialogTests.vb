@@ -5,11 +5,11 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Sets the dialog up as a caller does and shows it, which lists the messages.</summary>
-    Private Shared Function Opened(ByVal 有効区分 As Integer?) As Dia_MSG検索
+    Private Shared Function Opened(ByVal 有効区分 As Integer?, Optional ByVal 会社CD As Integer = 1) As Dia_MSG検索
         Dim dlg As New Dia_MSG検索
         dlg.ConnectionString = ConnectionString
         dlg.AppTitle = "試験"
-        dlg.会社CD = 1
+        dlg.会社CD = 会社CD
         If 有効区分.HasValue Then dlg.有効区分 = 有効区分.Value
         dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN請求書備考
         dlg.Show()
@@ -68,11 +68,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub Choosing_from_an_empty_list_does_nothing()
-        Using dlg As New Dia_MSG検索
-            dlg.ConnectionString = ConnectionString
-            dlg.会社CD = 9
-            dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN請求書備考
-            dlg.Show()
+        Using dlg As Dia_MSG検索 = Opened(Nothing, 9)
             Assert.Empty(Closing(Sub() dlg.btn_選択.PerformClick()))
             Assert.False(dlg.確定)
             Assert.True(dlg.Visible)
