@@ -102,13 +102,14 @@ Public Class Dia_MSG検索
                     txt_MSG区分.Text = objDR("名称").ToString
                 End If
                 objDR.Close()
+
+            Catch ex As Exception
+
+            Finally
                 objCmd.Dispose()
 
                 objCn.Close()
                 objCn.Dispose()
-
-            Catch ex As Exception
-
             End Try
 
         End Set
@@ -177,34 +178,37 @@ Public Class Dia_MSG検索
         objCmd.Parameters.Add(objParam1)
         objCmd.Parameters.Add(objParam2)
         '
-        objCn.Open()
-        objDR = objCmd.ExecuteReader
-        '
-        ReDim objRowVal(3)
-        blnEOF = False
-        Do While objDR.Read
-            objRowVal(0) = objDR("MSGCD").ToString
-            objRowVal(1) = objDR("MSG").ToString
-            ' A NULL flag becomes "" and Val gives 0, so it shows as "◎". A flag of 1 shows "×",
-            ' and any other number, such as 2, shows blank.
-            objRowVal(2) = Val(objDR("有効FLG").ToString)
+        Try
+            objCn.Open()
+            objDR = objCmd.ExecuteReader
+            '
+            ReDim objRowVal(3)
+            blnEOF = False
+            Do While objDR.Read
+                objRowVal(0) = objDR("MSGCD").ToString
+                objRowVal(1) = objDR("MSG").ToString
+                ' A NULL flag becomes "" and Val gives 0, so it shows as "◎". A flag of 1 shows "×",
+                ' and any other number, such as 2, shows blank.
+                objRowVal(2) = Val(objDR("有効FLG").ToString)
 
-            Select Case objRowVal(2)
-                Case "0"
-                    objRowVal(2) = "◎"
-                Case "1"
-                    objRowVal(2) = "×"
-                Case Else
-                    objRowVal(2) = String.Empty
-            End Select
-            dgv_一覧.Rows.Add(objRowVal)
-        Loop
-        '
-        objCmd.Dispose()
-        objDR.Close()
-        '
-        objCn.Close()
-        objCn.Dispose()
+                Select Case objRowVal(2)
+                    Case "0"
+                        objRowVal(2) = "◎"
+                    Case "1"
+                        objRowVal(2) = "×"
+                    Case Else
+                        objRowVal(2) = String.Empty
+                End Select
+                dgv_一覧.Rows.Add(objRowVal)
+            Loop
+            '
+            objDR.Close()
+        Finally
+            objCmd.Dispose()
+            '
+            objCn.Close()
+            objCn.Dispose()
+        End Try
 
         objParam1 = Nothing
         objCmd = Nothing

@@ -343,6 +343,7 @@ L_Exit:
             Throw E
 
         Finally
+            dbConnect.Close()
             dbTran = Nothing
             dbConnect = Nothing
         End Try
@@ -427,6 +428,7 @@ L_Exit:
         WordChk = StrConv(TargetStr, VbStrConv.Narrow)
 
         '    半角  ※"'; か = が含まれていなければ OK
+        If InStr(WordChk, "※") > 0 Then Return (False)
         If InStr(WordChk, """") > 0 Then Return (False)
         If InStr(WordChk, ",") > 0 Then Return (False)
         If InStr(WordChk, "'") > 0 Then Return (False)
@@ -554,7 +556,9 @@ L_Exit:
 
                 Case cls_PelnotraCommonFunction.端数処理.切上
                     '--- 正の数の場合、小数があれば１を加算
-                    dbl計算値 = Fix(dbl数値 + 0.9)
+                    ' CDec keeps 15 significant digits, so noise such as 1.1 × 100 = 110.00000000000001
+                    ' isn't taken for a fraction, while 100.05 still gives 101.
+                    dbl計算値 = Math.Ceiling(CDec(dbl数値))
 
                 Case Else   '--- 四捨五入
                     ' Half rounds away from zero here: 10.5 gives 11 and 10.4 gives 10.
@@ -568,7 +572,7 @@ L_Exit:
                     dbl計算値 = Fix(dbl数値)
 
                 Case cls_PelnotraCommonFunction.端数処理.切上
-                    dbl計算値 = Fix(dbl数値 - 0.9)
+                    dbl計算値 = Math.Floor(CDec(dbl数値))
 
                 Case Else   '--- 四捨五入
                     dbl計算値 = Fix(dbl数値 - 0.5)
@@ -613,33 +617,35 @@ L_Exit:
         cmd = New SqlCommand(sql, cn)
         cmd.Parameters.AddWithValue("@CalcDate", lng計算日)
 
-        'データベースオープン
-        cn.Open()
+        Try
+            'データベースオープン
+            cn.Open()
 
-        'データリーダーオブジェクトを取得
-        sdr = cmd.ExecuteReader
-        If sdr.Read Then
-            '消費税率読み込み
-            dbl税率 = sdr("税No1") / 100
-        Else
-            '消費税率がない場合
-            MsgBox("税率が見つかりません[計算日=" & lng計算日, _
-                   MsgBoxStyle.Information, "エラー")
-            dbl税率 = 0
-        End If
+            'データリーダーオブジェクトを取得
+            sdr = cmd.ExecuteReader
+            If sdr.Read Then
+                '消費税率読み込み
+                dbl税率 = sdr("税No1") / 100
+            Else
+                '消費税率がない場合
+                MsgBox("税率が見つかりません[計算日=" & lng計算日, _
+                       MsgBoxStyle.Information, "エラー")
+                dbl税率 = 0
+            End If
 
-        'データリーダーオブジェクトを解放
-        sdr.Close()
+            'データリーダーオブジェクトを解放
+            sdr.Close()
 
-        '後処理
-        'コマンドオブジェクトを解放
-        cmd.Dispose()
+            '後処理
+            'コマンドオブジェクトを解放
+            cmd.Dispose()
 
-        'データベースをクローズ
-        cn.Close()
-
-        'データベースを解放
-        cn.Dispose()
+        Finally
+            'データベースをクローズ
+            cn.Close()
+            'データベースを解放
+            cn.Dispose()
+        End Try
 
         Return (dbl税率)
 

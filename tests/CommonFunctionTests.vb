@@ -9,10 +9,13 @@ Public Class CommonFunctionTests
     Public Sub Rounding_truncates_rounds_up_and_rounds_half_away_from_zero_on_both_signs()
         Assert.Equal(10.0, icf.Calc_端数処理(10.5, 端数処理.切捨))
         Assert.Equal(11.0, icf.Calc_端数処理(10.3, 端数処理.切上))
+        Assert.Equal(101.0, icf.Calc_端数処理(100.05, 端数処理.切上))
+        Assert.Equal(110.0, icf.Calc_端数処理(1.1 * 100, 端数処理.切上))
         Assert.Equal(11.0, icf.Calc_端数処理(10.5, 端数処理.四捨五入))
         Assert.Equal(10.0, icf.Calc_端数処理(10.4, 端数処理.四捨五入))
         Assert.Equal(-10.0, icf.Calc_端数処理(-10.5, 端数処理.切捨))
         Assert.Equal(-11.0, icf.Calc_端数処理(-10.3, 端数処理.切上))
+        Assert.Equal(-101.0, icf.Calc_端数処理(-100.05, 端数処理.切上))
         Assert.Equal(-11.0, icf.Calc_端数処理(-10.5, 端数処理.四捨五入))
         Assert.Equal(-10.0, icf.Calc_端数処理(-10.4, 端数処理.四捨五入))
     End Sub
