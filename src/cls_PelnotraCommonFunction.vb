@@ -330,7 +330,6 @@ L_Exit:
 
             dbTran.Commit()
             dbTran.Dispose()
-            dbConnect.Close()
             blnRST = True
 
         Catch E As Exception
