@@ -34,21 +34,21 @@ Public Class Dia_MSG検索
         EN伝達事項 = 16
     End Enum
 
-    Private Structure STRUCT_LOCA
+    Private Structure STRUCT_LOCAL
         Dim strConnectionString As String    'DB接続用文字列
         Dim strAppTitle As String
         Dim int会社CD As Integer
-        Dim intMSG区分 As Integer           'MSG区分(M_9_MSG.MSG区分に対応)
+        Dim intMSG区分 As Integer           'MSG区分(M_95_MSG.MSG区分に対応)
         Dim int有効区分 As Integer          '0:指定なし, 1:有効分のみ
-        Dim intMSGCD As Integer             'M_9_MSG.MSGCD
-        Dim strMSG As String                'M_9_MSG.MSG
+        Dim intMSGCD As Integer             'M_95_MSG.MSGCD
+        Dim strMSG As String                'M_95_MSG.MSG
         Dim isChangeFlg As Boolean          '一覧再表示フラグ（初期値:false,再表示で：true）
         Dim bln確定 As Boolean              '確定フラグ
     End Structure
 
     Private m_clsICF As New cls_PelnotraCommonFunction
 
-    Private m_Local As STRUCT_LOCA
+    Private m_Local As STRUCT_LOCAL
     '------------------------------------
     '   変数値設定・取得
     '------------------------------------
