@@ -53,7 +53,6 @@ Class cls_PelnotraCommonFunction
         '   publicのMeでは「現在のフォームインスタンス」の指定はできない
         Dim path1 As New System.Drawing.Drawing2D.GraphicsPath
         Dim rect As System.Drawing.Rectangle
-        Dim rgn As System.Drawing.Region
 
         path1.StartFigure()
         ' Each corner is a 10x10 arc (radius 5), traced clockwise from the top left. "Height - 5 -
@@ -67,8 +66,7 @@ Class cls_PelnotraCommonFunction
         rect = New Rectangle(0, lbl.Height - 5 - 5, 10, 10)
         path1.AddArc(rect, 90, 90)
         path1.CloseFigure()
-        rgn = New Region(path1)
-        lbl.Region = rgn
+        lbl.Region = New Region(path1)
     End Sub
     '----------------------------------------------------
     '説明: 文字列をdoubleに変換します。
@@ -793,12 +791,12 @@ L_Exit:
 
         '対象のプロセス格納用変数
         Dim obj As System.Diagnostics.Process
-        Dim proc As New System.Diagnostics.Process
+        Dim proc As System.Diagnostics.Process
 
         '対象のオブジェクトを取得
         Dim ProcAry() As System.Diagnostics.Process = _
         System.Diagnostics.Process.GetProcessesByName( _
-                processname.ToString)
+                processname)
 
         '全てのオブジェクトを閉じる
         For Each obj In ProcAry
