@@ -24,7 +24,7 @@ Public Class DialogTests
             Assert.Equal("請求書備考", dlg.txt_MSG区分.Text)
             dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN領収書備考
             dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN商品名
-            dlg.MSG区分 = CType(5, Dia_MSG検索.EN_MSG区分)
+            dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN取引条件
             Assert.Equal("請求書備考", dlg.txt_MSG区分.Text)
             dlg.ConnectionString = "Data Source=127.0.0.1,1;Connect Timeout=1"
             dlg.MSG区分 = Dia_MSG検索.EN_MSG区分.EN納品書備考
